@@ -1,0 +1,203 @@
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Text;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+
+namespace SyvoFen {
+    static class makeListModule
+    {
+        [STAThread()]
+        public static void Main()
+        {
+            string updateDateTime;
+            FileInfo currFile;
+            FileInfo prevFile;
+            string actionPath;
+            string actionPath4Upload;
+            string name;
+            int i;
+            string temp;
+            long fileSize;
+            StreamReader targetStream = null;
+            try
+            {
+                targetStream = new StreamReader("./config.txt", System.Text.Encoding.GetEncoding("Shift_JIS"));
+                while (targetStream.Peek() > -1)
+                {
+                    temp = targetStream.ReadLine();
+                    // Lines starting with '#' and lines shorter than three characters are skipped.
+                    // Every other line is tab-separated: output group name, download base URL,
+                    // then one or more file entries.
+                    if ((temp.IndexOf( "#") != 0 && temp.Length >= 3))
+                    {
+                        List<string> args = new List<string>(temp.Split('\t'));
+                        Console.WriteLine(args[0]);
+                        // Overwrites ../<group>.txt on each run. If a later config line uses the
+                        // same group name, it replaces the earlier one's output.
+                        StreamWriter outputStream = new StreamWriter("../" + args[0] + ".txt", false);
+                        outputStream.WriteLine("[update]");
+                        // 相対パスのファイルを検索
+                        for (i = 2; i <= args.Count-1; i++)
+                        {
+                            args[i] = args[i].Replace("\\", "/");
+                            try
+                            {
+                                // An entry "path|alt" lists "alt" in the update list, placed in
+                                // path's folder, in place of path itself. Only the part before the
+                                // first '|' is used to find the file.
+                                if (0 < args[i].IndexOf( "|"))
+                                {
+                                    string options = args[i];
+                                    string[] strArgs = options.Split('|');
+                                    args[i] = strArgs[0];
+                                    actionPath = args[i].Substring(0, args[i].LastIndexOf( "/") + 1) + strArgs[1];
+                                }
+                                else
+                                {
+                                    actionPath = "";
+                                }
+
+                                // Only the bare file name is used from here on, so the file is
+                                // read from the working directory whatever folder the entry names.
+                                name = args[i].Substring(args[i].LastIndexOf( "/") + 1);
+                                // The upload name replaces the last character with an underscore,
+                                // e.g. "setup.exe" becomes "setup.ex_". A one-character name
+                                // becomes just "_".
+                                actionPath4Upload = name.Substring(0, name.Length - 1) + "_";
+
+                                System.Diagnostics.FileVersionInfo curInfo = null;
+                                System.Diagnostics.FileVersionInfo prevInfo = null;
+                                try
+                                {
+                                    curInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(name);
+                                }
+                                catch (Exception ex)
+                                {
+                                    ProjectData.SetProjectError((ex));
+                                    curInfo = null;
+                                    ProjectData.ClearProjectError();
+                                }
+                                currFile = new System.IO.FileInfo(name);
+                                fileSize = currFile.Length;
+                                try
+                                {
+                                    try
+                                    {
+                                        prevInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo( "./prev/" + name);
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        ProjectData.SetProjectError((ex));
+                                        prevInfo = null;
+                                        ProjectData.ClearProjectError();
+                                    }
+                                    prevFile = new System.IO.FileInfo( "./prev/" + name);
+                                    // A changed version counts only when both files carry version
+                                    // info. A size difference alone is always enough to copy.
+                                    if ((curInfo != null && prevInfo != null && ((curInfo.FileVersion ?? "") != (prevInfo.FileVersion ?? ""))) || currFile.Length != prevFile.Length)
+                                    {
+                                        updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
+                                        copyNewFile(name, actionPath4Upload);
+                                    }
+                                    else
+                                    {
+                                        // Unversioned files are judged by write time instead. A
+                                        // versioned file with matching version and size keeps the
+                                        // previous copy's date and is not copied.
+                                        if (curInfo == null || string.IsNullOrEmpty(curInfo.FileVersion))
+                                        {
+                                            if (DateTime.Compare(File.GetLastWriteTime("./prev/" + name), File.GetLastWriteTime(name)) < 0)
+                                            {
+                                                updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
+                                                copyNewFile(name, actionPath4Upload);
+                                            }
+                                            else
+                                            {
+                                                updateDateTime = File.GetLastWriteTime("./prev/" + name).ToString("yyyy/MM/dd");
+                                            }
+                                        }
+                                        else
+                                        {
+                                            updateDateTime = File.GetLastWriteTime("./prev/" + name).ToString("yyyy/MM/dd");
+                                        }
+                                    }
+                                }
+                                catch (Exception ex)
+                                {
+                                    ProjectData.SetProjectError((ex));
+                                    updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
+                                    copyNewFile(name, actionPath4Upload);
+                                    ProjectData.ClearProjectError();
+                                }
+                                string lastUpd = "";
+                                try
+                                {
+                                    lastUpd = string.Format("{0:00}", curInfo.FileMajorPart % 24) + ":" + (curInfo.FileMinorPart % 6).ToString() + (curInfo.FileBuildPart % 10).ToString() + ":" + string.Format("{0:00}", (curInfo.FilePrivatePart + curInfo.FilePrivatePart % 2) % 60);
+                                }
+                                catch (Exception ex)
+                                {
+                                    ProjectData.SetProjectError((ex));
+                                    ProjectData.ClearProjectError();
+                                }
+                                // Falls back to the file's own write time whenever the stamp is
+                                // not exactly eight characters, including the empty string left by
+                                // a failed version read.
+                                if (lastUpd.Length != 8)
+                                {
+                                    lastUpd = File.GetLastWriteTime(name).ToString("HH:mm:ss");
+                                }
+                                // Only the scheme is stripped, so the listed location is host/path
+                                // followed directly by the upload name.
+                                args[1] = args[1].Replace( "http://", "").Replace( "https://", "");
+                                if (actionPath == "")
+                                {
+                                    outputStream.WriteLine(string.Format("{0}\t{1}{2}\t{3} {4}\t{5}", args[i], args[1], actionPath4Upload, updateDateTime, lastUpd, fileSize));
+                                }
+                                else
+                                {
+                                    outputStream.WriteLine(string.Format("{0}\t{1}{2}\t{3} {4}\t{5}", actionPath, args[1], actionPath4Upload, updateDateTime, lastUpd, fileSize));
+                                }
+                            }
+                            catch (Exception ex)
+                            {
+                                ProjectData.SetProjectError((ex));
+                                Console.WriteLine(ex.Message);
+                                ProjectData.ClearProjectError();
+                            }
+                        }
+                        outputStream.Close();
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                ProjectData.SetProjectError((ex));
+                // Any config-level failure prints only a blank line, and the completion message
+                // still follows.
+                Console.WriteLine();
+                ProjectData.ClearProjectError();
+            }
+            finally
+            {
+                if (targetStream != null)
+                {
+                    targetStream.Close();
+                }
+            }
+            Console.WriteLine("完了しました!");
+        }
+
+        /// <summary>
+        /// Refreshes ./prev first so the next run compares against this copy, then writes the
+        /// upload copy one level up. Both copies overwrite existing files.
+        /// </summary>
+        private static void copyNewFile(string filename, string filename4upload)
+        {
+            File.Copy("./" + filename, "./prev/" + filename, true);
+            File.Copy("./" + filename, "../" + filename4upload, true);
+        }
+    }
+}

@@ -40,8 +40,7 @@ Module FileDownload
             Using wc As System.Net.WebClient = newWebClient(ini.sUser, ini.sPassword)
                 For Each entry As String() In listLUpdatez
                     wc.DownloadFile(entry(1), entry(0))
-                    System.IO.File.SetLastWriteTime(entry(0), DateTime.ParseExact(entry(2), _
-                        "yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture))
+                    System.IO.File.SetLastWriteTime(entry(0), parseStamp(entry(2)))
                 Next
             End Using
             Return 1

@@ -16,6 +16,11 @@ Public Module tora3auxModule
         Return keys
     End Function
 
+    ' makeList の日時 "yyyy/MM/dd HH:mm:ss"。
+    Friend Function parseStamp(ByVal stamp As String) As DateTime
+        Return DateTime.ParseExact(stamp, "yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
+    End Function
+
     ' The settings' user and password go with every request when a user is set.
     Friend Function newWebClient(ByVal sUser As String, ByVal sPassword As String) As System.Net.WebClient
         Dim wc As New System.Net.WebClient
@@ -61,8 +66,7 @@ Public Module tora3auxModule
                 Next
                 Dim localPath As String = System.IO.Path.Combine(Application.StartupPath, fields(0))
                 Dim localFile As New System.IO.FileInfo(localPath)
-                Dim stamp As DateTime = DateTime.ParseExact(fields(2), "yyyy/MM/dd HH:mm:ss", _
-                    System.Globalization.CultureInfo.InvariantCulture)
+                Dim stamp As DateTime = parseStamp(fields(2))
                 If Not localFile.Exists OrElse localFile.Length <> CLng(fields(3)) _
                         OrElse localFile.LastWriteTime < stamp Then
                     listLUpdatez.Push(New String() {localPath, "http://" + fields(1), fields(2)})

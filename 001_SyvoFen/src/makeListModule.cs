@@ -142,10 +142,10 @@ namespace SyvoFen {
                                     ProjectData.SetProjectError((ex));
                                     ProjectData.ClearProjectError();
                                 }
-                                // Falls back to the file's own write time whenever the stamp is
-                                // not exactly eight characters, including the empty string left by
-                                // a failed version read.
-                                if (lastUpd.Length != 8)
+                                // Falls back to the file's own write time for an unversioned file
+                                // and whenever the stamp is not exactly eight characters, including
+                                // the empty string left by a failed version read.
+                                if (lastUpd.Length != 8 || curInfo == null || string.IsNullOrEmpty(curInfo.FileVersion))
                                 {
                                     lastUpd = File.GetLastWriteTime(name).ToString("HH:mm:ss");
                                 }

@@ -39,9 +39,9 @@ namespace SyvoFen.Tests
             long dllSize = new FileInfo(Path.Combine(build, "tool.dll")).Length;
             string[] expected = {
                 "[update]",
-                "a.txt\texample.test/dl/a.tx_\t2020/01/02 00:00:00\t5",
+                "a.txt\texample.test/dl/a.tx_\t2020/01/02 03:04:05\t5",
                 "tool.dll\texample.test/dl/tool.dl_\t2020/01/02 13:57:10\t" + dllSize,
-                "sub/y.txt\texample.test/dl/x.tx_\t2020/01/02 00:00:00\t3",
+                "sub/y.txt\texample.test/dl/x.tx_\t2020/01/02 03:04:05\t3",
             };
             Assert.Equal(expected, RunMakeList(build));
             string[] uploads = { "../a.tx_", "../tool.dl_", "../x.tx_" };
@@ -66,7 +66,7 @@ namespace SyvoFen.Tests
             File.Delete(Path.Combine(build, "../a.tx_"));
             File.SetLastWriteTime(Path.Combine(build, "a.txt"), new DateTime(2021, 3, 4, 5, 6, 7));
 
-            Assert.Equal("a.txt\texample.test/dl/a.tx_\t2021/03/04 00:00:00\t5", RunMakeList(build)[1]);
+            Assert.Equal("a.txt\texample.test/dl/a.tx_\t2021/03/04 05:06:07\t5", RunMakeList(build)[1]);
             Assert.Equal("hello", File.ReadAllText(Path.Combine(build, "../a.tx_")));
         }
     }

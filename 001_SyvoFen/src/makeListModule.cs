@@ -3,8 +3,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
 using System.Text;
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace SyvoFen {
     static class makeListModule
@@ -74,11 +72,9 @@ namespace SyvoFen {
                                 {
                                     curInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(name);
                                 }
-                                catch (Exception ex)
+                                catch (Exception)
                                 {
-                                    ProjectData.SetProjectError((ex));
                                     curInfo = null;
-                                    ProjectData.ClearProjectError();
                                 }
                                 currFile = new System.IO.FileInfo(name);
                                 fileSize = currFile.Length;
@@ -88,11 +84,9 @@ namespace SyvoFen {
                                     {
                                         prevInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo( "./prev/" + name);
                                     }
-                                    catch (Exception ex)
+                                    catch (Exception)
                                     {
-                                        ProjectData.SetProjectError((ex));
                                         prevInfo = null;
-                                        ProjectData.ClearProjectError();
                                     }
                                     prevFile = new System.IO.FileInfo( "./prev/" + name);
                                     // A changed version counts only when both files carry version
@@ -125,22 +119,18 @@ namespace SyvoFen {
                                         }
                                     }
                                 }
-                                catch (Exception ex)
+                                catch (Exception)
                                 {
-                                    ProjectData.SetProjectError((ex));
                                     updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
                                     copyNewFile(name, actionPath4Upload);
-                                    ProjectData.ClearProjectError();
                                 }
                                 string lastUpd = "";
                                 try
                                 {
                                     lastUpd = string.Format("{0:00}", curInfo.FileMajorPart % 24) + ":" + (curInfo.FileMinorPart % 6).ToString() + (curInfo.FileBuildPart % 10).ToString() + ":" + string.Format("{0:00}", (curInfo.FilePrivatePart + curInfo.FilePrivatePart % 2) % 60);
                                 }
-                                catch (Exception ex)
+                                catch (Exception)
                                 {
-                                    ProjectData.SetProjectError((ex));
-                                    ProjectData.ClearProjectError();
                                 }
                                 // Falls back to the file's own write time for an unversioned file
                                 // and whenever the stamp is not exactly eight characters, including
@@ -163,22 +153,18 @@ namespace SyvoFen {
                             }
                             catch (Exception ex)
                             {
-                                ProjectData.SetProjectError((ex));
                                 Console.WriteLine(ex.Message);
-                                ProjectData.ClearProjectError();
                             }
                         }
                         outputStream.Close();
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError((ex));
                 // Any config-level failure prints only a blank line, and the completion message
                 // still follows.
                 Console.WriteLine();
-                ProjectData.ClearProjectError();
             }
             finally
             {

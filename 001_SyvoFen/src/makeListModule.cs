@@ -10,61 +10,60 @@ namespace SyvoFen {
         [STAThread()]
         public static void Main()
         {
-            string updateDateTime;
+            string updateDate;
             FileInfo currFile;
             FileInfo prevFile;
-            string actionPath;
-            string actionPath4Upload;
+            string listedPath;
+            string uploadName;
             string name;
             int i;
-            string temp;
+            string line;
             long fileSize;
-            StreamReader targetStream = null;
+            StreamReader configReader = null;
             try
             {
-                targetStream = new StreamReader("./config.txt", System.Text.Encoding.GetEncoding("Shift_JIS"));
-                while (targetStream.Peek() > -1)
+                configReader = new StreamReader("./config.txt", System.Text.Encoding.GetEncoding("Shift_JIS"));
+                while (configReader.Peek() > -1)
                 {
-                    temp = targetStream.ReadLine();
+                    line = configReader.ReadLine();
                     // Lines starting with '#' and lines shorter than three characters are skipped.
                     // Every other line is tab-separated: output group name, download base URL,
                     // then one or more file entries.
-                    if ((temp.IndexOf( "#") != 0 && temp.Length >= 3))
+                    if (line.IndexOf( "#") != 0 && line.Length >= 3)
                     {
-                        List<string> args = new List<string>(temp.Split('\t'));
-                        Console.WriteLine(args[0]);
+                        List<string> fields = new List<string>(line.Split('\t'));
+                        Console.WriteLine(fields[0]);
                         // Overwrites ../<group>.txt on each run. If a later config line uses the
                         // same group name, it replaces the earlier one's output.
-                        StreamWriter outputStream = new StreamWriter("../" + args[0] + ".txt", false);
+                        StreamWriter outputStream = new StreamWriter("../" + fields[0] + ".txt", false);
                         outputStream.WriteLine("[update]");
                         // 相対パスのファイルを検索
-                        for (i = 2; i <= args.Count-1; i++)
+                        for (i = 2; i <= fields.Count-1; i++)
                         {
-                            args[i] = args[i].Replace("\\", "/");
+                            fields[i] = fields[i].Replace("\\", "/");
                             try
                             {
                                 // An entry "path|alt" lists "alt" in the update list, placed in
                                 // path's folder, in place of path itself. Only the part before the
                                 // first '|' is used to find the file.
-                                if (0 < args[i].IndexOf( "|"))
+                                if (0 < fields[i].IndexOf( "|"))
                                 {
-                                    string options = args[i];
-                                    string[] strArgs = options.Split('|');
-                                    args[i] = strArgs[0];
-                                    actionPath = args[i].Substring(0, args[i].LastIndexOf( "/") + 1) + strArgs[1];
+                                    string[] parts = fields[i].Split('|');
+                                    fields[i] = parts[0];
+                                    listedPath = fields[i].Substring(0, fields[i].LastIndexOf( "/") + 1) + parts[1];
                                 }
                                 else
                                 {
-                                    actionPath = "";
+                                    listedPath = "";
                                 }
 
                                 // Only the bare file name is used from here on, so the file is
                                 // read from the working directory whatever folder the entry names.
-                                name = args[i].Substring(args[i].LastIndexOf( "/") + 1);
+                                name = fields[i].Substring(fields[i].LastIndexOf( "/") + 1);
                                 // The upload name replaces the last character with an underscore,
                                 // e.g. "setup.exe" becomes "setup.ex_". A one-character name
                                 // becomes just "_".
-                                actionPath4Upload = name.Substring(0, name.Length - 1) + "_";
+                                uploadName = name.Substring(0, name.Length - 1) + "_";
 
                                 System.Diagnostics.FileVersionInfo curInfo = null;
                                 System.Diagnostics.FileVersionInfo prevInfo = null;
@@ -93,8 +92,8 @@ namespace SyvoFen {
                                     // info. A size difference alone is always enough to copy.
                                     if ((curInfo != null && prevInfo != null && ((curInfo.FileVersion ?? "") != (prevInfo.FileVersion ?? ""))) || currFile.Length != prevFile.Length)
                                     {
-                                        updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
-                                        copyNewFile(name, actionPath4Upload);
+                                        updateDate = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
+                                        copyNewFile(name, uploadName);
                                     }
                                     else
                                     {
@@ -105,29 +104,29 @@ namespace SyvoFen {
                                         {
                                             if (DateTime.Compare(File.GetLastWriteTime("./prev/" + name), File.GetLastWriteTime(name)) < 0)
                                             {
-                                                updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
-                                                copyNewFile(name, actionPath4Upload);
+                                                updateDate = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
+                                                copyNewFile(name, uploadName);
                                             }
                                             else
                                             {
-                                                updateDateTime = File.GetLastWriteTime("./prev/" + name).ToString("yyyy/MM/dd");
+                                                updateDate = File.GetLastWriteTime("./prev/" + name).ToString("yyyy/MM/dd");
                                             }
                                         }
                                         else
                                         {
-                                            updateDateTime = File.GetLastWriteTime("./prev/" + name).ToString("yyyy/MM/dd");
+                                            updateDate = File.GetLastWriteTime("./prev/" + name).ToString("yyyy/MM/dd");
                                         }
                                     }
                                 }
                                 catch (Exception)
                                 {
-                                    updateDateTime = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
-                                    copyNewFile(name, actionPath4Upload);
+                                    updateDate = File.GetLastWriteTime(name).ToString("yyyy/MM/dd");
+                                    copyNewFile(name, uploadName);
                                 }
-                                string lastUpd = "";
+                                string updateTime = "";
                                 try
                                 {
-                                    lastUpd = string.Format("{0:00}", curInfo.FileMajorPart % 24) + ":" + (curInfo.FileMinorPart % 6).ToString() + (curInfo.FileBuildPart % 10).ToString() + ":" + string.Format("{0:00}", (curInfo.FilePrivatePart + curInfo.FilePrivatePart % 2) % 60);
+                                    updateTime = string.Format("{0:00}", curInfo.FileMajorPart % 24) + ":" + (curInfo.FileMinorPart % 6).ToString() + (curInfo.FileBuildPart % 10).ToString() + ":" + string.Format("{0:00}", (curInfo.FilePrivatePart + curInfo.FilePrivatePart % 2) % 60);
                                 }
                                 catch (Exception)
                                 {
@@ -135,20 +134,20 @@ namespace SyvoFen {
                                 // Falls back to the file's own write time for an unversioned file
                                 // and whenever the stamp is not exactly eight characters, including
                                 // the empty string left by a failed version read.
-                                if (lastUpd.Length != 8 || curInfo == null || string.IsNullOrEmpty(curInfo.FileVersion))
+                                if (updateTime.Length != 8 || curInfo == null || string.IsNullOrEmpty(curInfo.FileVersion))
                                 {
-                                    lastUpd = File.GetLastWriteTime(name).ToString("HH:mm:ss");
+                                    updateTime = File.GetLastWriteTime(name).ToString("HH:mm:ss");
                                 }
                                 // Only the scheme is stripped, so the listed location is host/path
                                 // followed directly by the upload name.
-                                args[1] = args[1].Replace( "http://", "").Replace( "https://", "");
-                                if (actionPath == "")
+                                fields[1] = fields[1].Replace( "http://", "").Replace( "https://", "");
+                                if (listedPath == "")
                                 {
-                                    outputStream.WriteLine(string.Format("{0}\t{1}{2}\t{3} {4}\t{5}", args[i], args[1], actionPath4Upload, updateDateTime, lastUpd, fileSize));
+                                    outputStream.WriteLine(string.Format("{0}\t{1}{2}\t{3} {4}\t{5}", fields[i], fields[1], uploadName, updateDate, updateTime, fileSize));
                                 }
                                 else
                                 {
-                                    outputStream.WriteLine(string.Format("{0}\t{1}{2}\t{3} {4}\t{5}", actionPath, args[1], actionPath4Upload, updateDateTime, lastUpd, fileSize));
+                                    outputStream.WriteLine(string.Format("{0}\t{1}{2}\t{3} {4}\t{5}", listedPath, fields[1], uploadName, updateDate, updateTime, fileSize));
                                 }
                             }
                             catch (Exception ex)
@@ -168,9 +167,9 @@ namespace SyvoFen {
             }
             finally
             {
-                if (targetStream != null)
+                if (configReader != null)
                 {
-                    targetStream.Close();
+                    configReader.Close();
                 }
             }
             Console.WriteLine("完了しました!");
@@ -180,10 +179,10 @@ namespace SyvoFen {
         /// Refreshes ./prev first so the next run compares against this copy, then writes the
         /// upload copy one level up. Both copies overwrite existing files.
         /// </summary>
-        private static void copyNewFile(string filename, string filename4upload)
+        private static void copyNewFile(string filename, string uploadName)
         {
             File.Copy("./" + filename, "./prev/" + filename, true);
-            File.Copy("./" + filename, "../" + filename4upload, true);
+            File.Copy("./" + filename, "../" + uploadName, true);
         }
     }
 }

@@ -11,7 +11,7 @@ Module FileDownload
         Dim updateOK As Boolean = False
         Dim inifile As String = Nothing
         Dim infomsg As String
-        Dim listLUpdatez As New Stack
+        Dim listToUpdate As New Stack
         Dim listLNewer As New Stack
         Dim listUpdated As New Stack
         Dim caption As Stack = New Stack
@@ -31,14 +31,14 @@ Module FileDownload
             If Not [resume] Then
                 Throw New System.Exception(infomsg)
             End If
-            checkUp2Date(opttag, listLUpdatez, listLNewer, caption, listUpdated, listtomakedir, infomsg, updateOK)
+            checkUp2Date(opttag, listToUpdate, listLNewer, caption, listUpdated, listtomakedir, infomsg, updateOK)
 
             For Each dir As String In listtomakedir
                 System.IO.Directory.CreateDirectory(dir)
             Next
             ' 各エントリは {ローカルファイル, URL, 日時}。ファイルの日時を更新リストの日時に合わせる。
             Using wc As System.Net.WebClient = newWebClient(ini.sUser, ini.sPassword)
-                For Each entry As String() In listLUpdatez
+                For Each entry As String() In listToUpdate
                     wc.DownloadFile(entry(1), entry(0))
                     System.IO.File.SetLastWriteTime(entry(0), parseStamp(entry(2)))
                 Next

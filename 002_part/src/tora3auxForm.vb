@@ -20,7 +20,7 @@ Public Class tora3auxForm
 
 
         ' 更新すべきファイルリストをリストアップする。
-        Dim listLUpdatez As New Stack
+        Dim listToUpdate As New Stack
         Dim listLNewer As New Stack
         Dim listUpdated As New Stack
         Dim caption As Stack = New Stack
@@ -119,14 +119,14 @@ Public Class tora3auxForm
             End If
         Else
             ' バージョンチェック
-            checkUp2Date(opttag, listLUpdatez, listLNewer, caption, listUpdated, listtomakedir, infomsg, updateOK)
+            checkUp2Date(opttag, listToUpdate, listLNewer, caption, listUpdated, listtomakedir, infomsg, updateOK)
 
             'すべてが最新であれば("")
             [resume] = True
             Try
                 ' The downloader runs only when something needs updating. Otherwise [resume] stays
                 ' True.
-                If (0 < listLUpdatez.Count) Then
+                If (0 < listToUpdate.Count) Then
                     ' The downloader is given the same settings file, including one chosen by
                     ' MyConf.
                     Dim dl As Process = Process.Start( _

@@ -4,12 +4,12 @@ Public Module tora3auxModule
     ' keys match without regard to case.
     Friend Function readIni(ByVal filename As String) As Hashtable
         Dim keys As New Hashtable(StringComparer.OrdinalIgnoreCase)
-        Using targetStream As New System.IO.StreamReader(filename, System.Text.Encoding.GetEncoding("Shift_JIS"))
-            While targetStream.Peek() > -1
-                Dim temp As String = targetStream.ReadLine()
-                Dim eq As Integer = temp.IndexOf("=")
-                If Not temp.StartsWith(";") AndAlso Not temp.StartsWith("[") AndAlso 0 < eq Then
-                    keys(temp.Substring(0, eq).Trim()) = temp.Substring(eq + 1).Trim()
+        Using reader As New System.IO.StreamReader(filename, System.Text.Encoding.GetEncoding("Shift_JIS"))
+            While reader.Peek() > -1
+                Dim line As String = reader.ReadLine()
+                Dim eq As Integer = line.IndexOf("=")
+                If Not line.StartsWith(";") AndAlso Not line.StartsWith("[") AndAlso 0 < eq Then
+                    keys(line.Substring(0, eq).Trim()) = line.Substring(eq + 1).Trim()
                 End If
             End While
         End Using
@@ -55,7 +55,7 @@ Public Module tora3auxModule
 
     ' 更新リスト(infomsg)の各行 "パス<TAB>場所<TAB>yyyy/MM/dd HH:mm:ss<TAB>サイズ" をローカルのファイルと比べる。
     ' 終了後 infomsg は更新が要るファイルの一覧(すべてが最新であれば "")。
-    Public Sub checkUp2Date(ByVal opttag As String, ByVal listLUpdatez As Stack, ByVal listLNewer As Stack, _
+    Public Sub checkUp2Date(ByVal opttag As String, ByVal listToUpdate As Stack, ByVal listLNewer As Stack, _
             ByVal caption As Stack, ByVal listUpdated As Stack, ByVal listtomakedir As Stack, _
             ByRef infomsg As String, ByRef updateOK As Boolean)
         For Each line As String In infomsg.Split(vbLf.ToCharArray())
@@ -69,7 +69,7 @@ Public Module tora3auxModule
                 Dim stamp As DateTime = parseStamp(fields(2))
                 If Not localFile.Exists OrElse localFile.Length <> CLng(fields(3)) _
                         OrElse localFile.LastWriteTime < stamp Then
-                    listLUpdatez.Push(New String() {localPath, "http://" + fields(1), fields(2)})
+                    listToUpdate.Push(New String() {localPath, "http://" + fields(1), fields(2)})
                     caption.Push(fields(0))
                     If Not localFile.Directory.Exists AndAlso Not listtomakedir.Contains(localFile.DirectoryName) Then
                         listtomakedir.Push(localFile.DirectoryName)
@@ -82,7 +82,7 @@ Public Module tora3auxModule
                 End If
             End If
         Next
-        updateOK = (listLUpdatez.Count = 0)
+        updateOK = (listToUpdate.Count = 0)
         infomsg = String.Join(vbLf, caption.ToArray())
     End Sub
 

@@ -34,15 +34,15 @@ Public Class UpdateCheckTests
                 String.Format(entry, dir, "older") + String.Format(entry, dir, "newer") + _
                 String.Format(entry, dir, "resized") + _
                 """" + String.Format(entry, dir, "equal").Replace(vbTab, """" + vbTab + """")
-            Dim listLUpdatez As New Stack, listLNewer As New Stack, caption As New Stack
+            Dim listToUpdate As New Stack, listLNewer As New Stack, caption As New Stack
             Dim listUpdated As New Stack, listtomakedir As New Stack
             Dim updateOK As Boolean = True
 
-            checkUp2Date("""", listLUpdatez, listLNewer, caption, listUpdated, listtomakedir, infomsg, updateOK)
+            checkUp2Date("""", listToUpdate, listLNewer, caption, listUpdated, listtomakedir, infomsg, updateOK)
             Assert.False(updateOK)
             Assert.Equal(dir + "/resized" + vbLf + dir + "/older" + vbLf + dir + "/new/missing", infomsg)
-            Assert.Equal(3, listLUpdatez.Count)
-            Assert.Equal(New String() {Path.Combine(full, "resized"), "http://example.test/dl/resized", "2020/01/02 03:04:06"}, listLUpdatez.Pop())
+            Assert.Equal(3, listToUpdate.Count)
+            Assert.Equal(New String() {Path.Combine(full, "resized"), "http://example.test/dl/resized", "2020/01/02 03:04:06"}, listToUpdate.Pop())
             Assert.Equal(New Object() {Path.Combine(full, "new")}, listtomakedir.ToArray())
             Assert.Equal(New Object() {dir + "/newer"}, listLNewer.ToArray())
             Assert.Equal(New Object() {dir + "/equal"}, listUpdated.ToArray())
